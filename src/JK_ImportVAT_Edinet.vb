@@ -48,8 +48,8 @@ Module JK_ImportVAT_Edinet
         End If
 
         _form.Refresh()
-        ' Documents from an earlier import are cleared before reading.
-        _Dokumenty.Dokumenty_VAT = Nothing
+        ' Each import starts from a new, empty collection, also after an earlier failure dropped it.
+        _Dokumenty = New Dokumenty_VAT_Class
         Dim DomyslneKodowanie As String = JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Typ kodowania znaków", False).ToString.Trim
         ' An unknown encoding name throws here, outside the per-file handlers.
         Dim Kodowaniepliku As System.Text.Encoding = System.Text.Encoding.GetEncoding(DomyslneKodowanie)
