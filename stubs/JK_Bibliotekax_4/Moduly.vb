@@ -64,7 +64,9 @@ Public Module JK_Rejestry
     End Function
 
     Public Function Rejestr_Odczytaj_DopiszJakNieMa(nazwa As String, domyslna As String) As String
-        If Klucz(False).GetValue(nazwa) Is Nothing Then Rejestr_Zapisz(nazwa, domyslna, False)
+        Using k As RegistryKey = Klucz(False)
+            If k.GetValue(nazwa) Is Nothing Then k.SetValue(nazwa, domyslna)
+        End Using
         Return Rejestr_Odczytaj(nazwa, False)
     End Function
 
