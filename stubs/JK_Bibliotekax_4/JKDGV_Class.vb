@@ -10,7 +10,7 @@ Public Class JKDGV_Class
     End Sub
 
     ''' <summary>
-    ''' Fills the grid with one row per element of dane and one column per public field or property,
+    ''' Fills the grid with one row per element of dane and one column per public field,
     ''' objects and arrays spread into columns named by path (Podmiot.Nazwa1, Pozycje(0).Netto).
     ''' With czyDane False the grid is emptied. The third parameter has no effect in this stand-in.
     ''' </summary>
@@ -59,11 +59,6 @@ Public Class JKDGV_Class
             Dim przedrostek As String = If(sciezka = "", "", sciezka & ".")
             For Each pole In wartosc.GetType.GetFields
                 Rozloz(przedrostek & pole.Name, pole.GetValue(wartosc), wiersz)
-            Next
-            For Each wlasciwosc In wartosc.GetType.GetProperties
-                If wlasciwosc.GetIndexParameters.Length = 0 Then
-                    Rozloz(przedrostek & wlasciwosc.Name, wlasciwosc.GetValue(wartosc, Nothing), wiersz)
-                End If
             Next
         End If
     End Sub

@@ -28,14 +28,12 @@ Public Module JK_Struktury
 
     Public Class Dokument_VAT_Class
         Public Enum _TypRejestru
-            Sprzedaz
             Zakup
         End Enum
 
         Public Structure Pozycja
             Public Enum _RodzajZakupu
                 Towary
-                Uslugi
             End Enum
             Public StawkaVAT As Double
             Public StawkaVAT_Flaga As StawkaVAT_Flaga_Enum
