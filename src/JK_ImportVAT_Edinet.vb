@@ -210,7 +210,7 @@ Module JK_ImportVAT_Edinet
                             End If
                         End If
                     Next
-                    _form.Button_Zapisz.Text = "Rozpocznij import, liczba dokumentów: " & _Dokumenty.Dokumenty_VAT.Length
+                    _form.Button_Zapisz.Text = "Rozpocznij import, liczba dokumentów: " & If(IsNothing(_Dokumenty.Dokumenty_VAT), 0, _Dokumenty.Dokumenty_VAT.Length)
                     _form.Button_Zapisz.Refresh()
                     _form.Button_Zapisz.Enabled = True
                     JK_Bibliotekax_4.module_jk_progres.JK_Progres_Ukryj(JK_Progres)
@@ -219,9 +219,10 @@ Module JK_ImportVAT_Edinet
                     JK_Bibliotekax_4.module_jk_progres.JK_Progres_Ukryj(JK_Progres)
                     JK_Bibliotekax_4.Module_Komunikat.JK_Komunikat(, , "Błąd dekodowania danych pliku XML", ex.Message)
                     _form.Button_Zapisz.Text = "Rozpocznij import"
-                    ' After any failure the collection is dropped, so the final refresh shows an
-                    ' empty grid.
+                    ' After any failure the collection is dropped and no further file is read, so
+                    ' the final refresh shows an empty grid.
                     _Dokumenty = Nothing
+                    Exit For
                 End Try
 
             Catch ex As Exception
@@ -229,6 +230,7 @@ Module JK_ImportVAT_Edinet
                 JK_Bibliotekax_4.Module_Komunikat.JK_Komunikat(, , "Błąd struktury XML", "Błąd struktury XML " & ex.Message)
                 _form.Button_Zapisz.Text = "Rozpocznij import"
                 _Dokumenty = Nothing
+                Exit For
             End Try
         Next
         ' Filters are removed before the grid is refilled so that every imported row is visible.

@@ -161,6 +161,19 @@ Public Class ImportXmlTests
         Assert.Empty(Komunikaty)
         Assert.Equal(1, Okno.DataGridView1.Rows.Count)
 
+        Wczytaj(Plik("inny.xml", "<Order/>"))
+        Assert.Empty(Komunikaty)
+        Assert.Equal("Rozpocznij import, liczba dokumentów: 0", Okno.Button_Zapisz.Text)
+
+        ' A bad file ends a folder's read; the good files beside it are not reported as bad.
+        Dim folder As String = Path.GetDirectoryName(Plik("kat/zly.xml", "<Document-Invoice>"))
+        Plik("kat/a.xml", Faktura("A", "8 1 0.08"))
+        Plik("kat/b.xml", Faktura("B", "8 1 0.08"))
+        JK_Rejestry.Rejestr_Zapisz("Ostatnia sciezka", folder, False)
+        Wczytaj(folder, True)
+        Assert.Equal({"Błąd struktury XML"}, Komunikaty)
+        Assert.Equal(0, Okno.DataGridView1.Rows.Count)
+
         Wczytaj(Nothing)
         Assert.Equal(0, Okno.DataGridView1.Rows.Count)
         Assert.Equal("Rozpocznij import", Okno.Button_Zapisz.Text)
