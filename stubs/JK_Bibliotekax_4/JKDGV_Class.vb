@@ -17,18 +17,14 @@ Public Class JKDGV_Class
     Public Sub Odswiez_DGV(czyDane As Boolean, dane As IEnumerable, zachowajUklad As Boolean)
         Tabela = New DataTable
         If czyDane Then
-            Dim wiersze As New List(Of Dictionary(Of String, Object))
             For Each element As Object In dane
                 Dim wiersz As New Dictionary(Of String, Object)
                 Rozloz("", element, wiersz)
-                wiersze.Add(wiersz)
                 For Each p In wiersz
                     If Not Tabela.Columns.Contains(p.Key) Then
                         Tabela.Columns.Add(p.Key, If(p.Value Is Nothing, GetType(String), p.Value.GetType))
                     End If
                 Next
-            Next
-            For Each wiersz In wiersze
                 Dim r As DataRow = Tabela.NewRow
                 For Each p In wiersz
                     r(p.Key) = If(p.Value, DBNull.Value)
