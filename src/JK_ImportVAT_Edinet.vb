@@ -36,8 +36,7 @@ Module JK_ImportVAT_Edinet
             dlg.ShowNewFolderButton = False
             ' The last folder used is remembered and offered again next time.
             dlg.SelectedPath = JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj_DopiszJakNieMa("Ostatnia sciezka", "").ToString.Trim
-            Dim res As Boolean = dlg.ShowDialog() = Windows.Forms.DialogResult.OK
-            If res = True Then
+            If dlg.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 JK_Bibliotekax_4.JK_Rejestry.Rejestr_Zapisz("Ostatnia sciezka", dlg.SelectedPath, False)
                 ' Only *.xml files directly in the chosen folder are taken, not those in
                 ' subfolders.
